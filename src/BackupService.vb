@@ -75,7 +75,7 @@ Public Class BackupService
                 Dim settings As BackupSettings = BackupSettings.Load()
 
                 ' In Free mode the night service does not start backups; it remains ready in case the mode is switched via the GUI.
-                If settings.RunMode <> RunMode.Service Then
+                If settings.RunMode <> RunModeKind.Service Then
                     ' lastSkipLog also holds sentinel dates: MinValue+1 day for free mode,
                     ' MinValue+2 days for no license, and MaxValue for no plan. These cannot
                     ' equal a real plan time, so each change of situation logs exactly once.
@@ -154,10 +154,10 @@ Public Class BackupService
         End Try
     End Sub
 
-    Public Shared Sub WriteServiceLog(ByVal message As String)
+    Public Shared Function WriteServiceLog(ByVal message As String) As String
+        Dim logPath As String = IO.Path.Combine(BackupSettings.GetLogFolder(), "Service.log")
         Try
             Directory.CreateDirectory(BackupSettings.GetLogFolder())
-            Dim logPath As String = IO.Path.Combine(BackupSettings.GetLogFolder(), "Service.log")
             ' Rotation: once the log exceeds 1 MiB it is moved to Service.previous.log.
             If IO.File.Exists(logPath) AndAlso New IO.FileInfo(logPath).Length > MaxServiceLogBytes Then
                 Dim previousPath As String = IO.Path.Combine(BackupSettings.GetLogFolder(), "Service.previous.log")
@@ -170,5 +170,6 @@ Public Class BackupService
         Catch
             ' Logging must not break operations.
         End Try
-    End Sub
+        Return logPath
+    End Function
 End Class

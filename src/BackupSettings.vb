@@ -380,7 +380,7 @@ Public Class BackupSettings
         End Try
     End Function
 
-    Private Shared Function SafeGetDirectories(ByVal folder As String, ByVal pattern As String) As String()
+    Friend Shared Function SafeGetDirectories(ByVal folder As String, ByVal pattern As String) As String()
         Try
             Return Directory.GetDirectories(folder, pattern, SearchOption.TopDirectoryOnly)
         Catch

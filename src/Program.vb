@@ -34,7 +34,7 @@ Public NotInheritable Class Program
             Case Else
                 ' The Service Control Manager starts the exe without a parameter, so a
                 ' non-interactive start with no command runs as the service.
-                If Not Environment.UserInteractive Then
+                If Not Environment.UserInteractive AndAlso Type.GetType("Mono.Runtime") Is Nothing Then
                     ' If installed as a .exe service the SCM runs it without parameters:
                     ' in this case /service is automatic.
                     ServiceBase.Run(New BackupService())

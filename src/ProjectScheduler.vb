@@ -28,6 +28,14 @@ Public NotInheritable Class ProjectScheduler
     End Function
 
     ''' <summary>
+    '''     A schedule is kept when it names a project file and its timing is valid,
+    '''     so a saved settings file always loads again.
+    ''' </summary>
+    Public Shared Function IsUseful(schedule As ProjectSchedule) As Boolean
+        Return Not String.IsNullOrWhiteSpace(schedule.ProjectFile) AndAlso ProjectSchedule.Validate(schedule.ToSettings()).Length = 0
+    End Function
+
+    ''' <summary>
     '''     The persisted per-project run states. Empty when none were saved, for
     '''     example before the first scheduled run.
     ''' </summary>

@@ -185,7 +185,7 @@ Public NotInheritable Class ServiceControl
         End Try
     End Sub
 
-    Private Shared Function RunSc(ByVal arguments As String, ByVal output As StringBuilder) As Integer
+    Friend Shared Function RunSc(ByVal arguments As String, ByVal output As StringBuilder) As Integer
         Dim startInfo As New ProcessStartInfo(Path.Combine(Environment.SystemDirectory, "sc.exe"), arguments)
         startInfo.UseShellExecute = False
         startInfo.CreateNoWindow = True

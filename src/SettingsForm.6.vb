@@ -216,7 +216,10 @@ Partial Public Class SettingsForm
                 Dim Failure As String
                 Dim LogFile As String
                 Try
-                    AllSucceeded = Engine.Run(Failure, LogFile)
+                    Engine.StartLog("Manual run (settings window)")
+                    AllSucceeded = Engine.RunAll(False, Date.Now, True)
+                    Failure = String.Empty
+                    LogFile = Engine.LogFile
                 Catch Ex As Exception
                     AllSucceeded = False
                     Failure = "The backup failed unexpectedly: " & Ex.Message
@@ -294,16 +297,19 @@ Partial Public Class SettingsForm
                 Dim Failure As String
                 Dim LogFile As String
                 Try
-                    AllSucceeded = Engine.Run(Failure, LogFile)
+                    Engine.StartLog("Window run for the night of " & NextPlan.RunDay.ToString("yyyy-MM-dd"))
+                    AllSucceeded = Engine.RunAll(False, NextPlan.Deadline, True, True)
+                    Failure = String.Empty
+                    LogFile = Engine.LogFile
                 Catch Ex As Exception
                     AllSucceeded = False
                     Failure = "The backup failed unexpectedly: " & Ex.Message
                     LogFile = BackupService.WriteServiceLog("The backup failed unexpectedly: " & Ex.ToString())
                 End Try
-                ' This stays 0 when reading WaitingProjectsAfterRun throws.
+                ' This stays 0 when reading WaitingProjects throws.
                 Dim Waiting As Integer
                 Try
-                    Waiting = Engine.WaitingProjectsAfterRun
+                    Waiting = Engine.WaitingProjects
                 Catch
                 End Try
                 Try
@@ -447,7 +453,7 @@ Partial Public Class SettingsForm
                 Success = ServiceControl.RunElevated(command, Result)
             Else
                 If IsTaskCommand AndAlso m_LoadedSettings IsNot Nothing AndAlso
-                   m_LoadedSettings.TaskAccount = TaskLogonKind.CurrentUser Then
+                   m_LoadedSettings.TaskAccount = TaskAccountKind.CurrentUser Then
                     ' Task of the current user: try without administrator rights first.
                     SetStatus("Running " & command & "...")
                     ' The task of the signed-in user is tried without elevation first; only on

@@ -181,7 +181,7 @@ Partial Public Class SettingsForm
         ' not saved yet.
         Dim currentBase As BackupSettings = CollectSettings()
         Dim existing As ProjectSchedule =
-            m_ProjectSchedules.FirstOrDefault(Function(schedule) SameProjectPath(schedule.ProjectPath, projectPath))
+            m_ProjectSchedules.FirstOrDefault(Function(schedule) SameProjectPath(schedule.ProjectFile, projectPath))
         ' Without an own schedule, the dialog starts from the current form values, unsaved
         ' edits included. The last argument is True only in that case.
         Using dialog As New ProjectScheduleDialog(projectPath, If(existing Is Nothing, currentBase, existing.ToSettings()), existing Is Nothing)
@@ -189,7 +189,7 @@ Partial Public Class SettingsForm
             ' Removing every matching entry before adding keeps at most one schedule per
             ' project path. A Result of Nothing adds nothing, so the project falls back to the
             ' shared schedule and shows "Default".
-            m_ProjectSchedules.RemoveAll(Function(schedule) SameProjectPath(schedule.ProjectPath, projectPath))
+            m_ProjectSchedules.RemoveAll(Function(schedule) SameProjectPath(schedule.ProjectFile, projectPath))
             If dialog.Result IsNot Nothing Then m_ProjectSchedules.Add(dialog.Result)
         End Using
         RefreshProjectSchedules()
@@ -204,7 +204,7 @@ Partial Public Class SettingsForm
         ' Every row is rewritten, so a row whose schedule was removed goes back to "Default".
         For Each item As ListViewItem In m_ProjectList.Items
             Dim schedule As ProjectSchedule =
-                m_ProjectSchedules.FirstOrDefault(Function(candidate) SameProjectPath(candidate.ProjectPath, CStr(item.Tag)))
+                m_ProjectSchedules.FirstOrDefault(Function(candidate) SameProjectPath(candidate.ProjectFile, CStr(item.Tag)))
             ' Index 5 is ColSchedule. For example, start "22:00" with RepeatMinutes 90 gives
             ' "22:00 / 90 min", and RepeatMinutes 0 gives "22:00 / daily". A non-empty RunDays
             ' is appended after a space.
@@ -212,6 +212,21 @@ Partial Public Class SettingsForm
                 schedule.StartTime & If(schedule.RepeatMinutes > 0, " / " & schedule.RepeatMinutes.ToString() & " min", " / daily") &
                 If(schedule.RunDays.Length = 0, String.Empty, " " & schedule.RunDays))
         Next
+    End Sub
+
+    ''' <summary>
+    ''' True when both name the same project file as full paths, ignoring case.
+    ''' </summary>
+    Private Shared Function SameProjectPath(first As String, second As String) As Boolean
+        Return String.Equals(Path.GetFullPath(first), Path.GetFullPath(second), StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    ''' <summary>
+    ''' Opens the service and task menu below the "Service / task..." button.
+    ''' </summary>
+    Private Sub ServiceButtonClick(sender As Object, e As EventArgs)
+        Dim button As Button = DirectCast(sender, Button)
+        m_ServiceMenu.Show(button, New Point(0, button.Height))
     End Sub
 
     ''' <summary>
