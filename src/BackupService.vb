@@ -51,7 +51,11 @@ Public Class BackupService
             ' Extra time is requested before the 55-second join, so the join gives up before
             ' the 60 seconds run out. The thread is a background thread, so a worker still
             ' busy after the join does not keep the process alive.
-            Me.RequestAdditionalTime(60000)
+            Try
+                Me.RequestAdditionalTime(60000)
+            Catch ex As NotImplementedException
+                ' Mono's service host (mono-service) cannot grant more time; the join still runs.
+            End Try
             Me.m_Worker.Join(55000)
         End If
 
