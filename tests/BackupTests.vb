@@ -58,7 +58,9 @@ Public Class BackupTests
         Using archive As ZipArchive = ZipFile.OpenRead(Path.Combine(data, "fixed", "Pump.zip")), reader As New StreamReader(archive.GetEntry("Pump.elk").Open())
             Assert.Equal("EPLAN project, changed", reader.ReadToEnd())
         End Using
-        Assert.Throws(Of InvalidDataException)(Sub() BackupEngine.PublishArchive(Path.Combine(data, "Pump.edb", "empty.zip"), Path.Combine(data, "fixed", "Pump.zip")))
+        ' An empty archive never replaces the previous backup.
+        File.WriteAllText(Path.Combine(data, "empty.zip"), String.Empty)
+        Assert.Throws(Of InvalidDataException)(Sub() BackupEngine.PublishArchive(Path.Combine(data, "empty.zip"), Path.Combine(data, "fixed", "Pump.zip")))
     End Sub
 
     <Fact>
