@@ -3,6 +3,7 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Text
 Imports System.Threading
+Imports System.Windows.Forms
 
 ' The tests share the process's data folder variable, so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -121,5 +122,45 @@ Friend Module TestSupport
                                 Return data.ToString()
                             End Using
                         End Function)
+    End Function
+End Module
+
+''' <summary>Opens the settings window as the program does, with its handle, and answers its modal dialogs.</summary>
+Friend Module WindowSupport
+    Public Function OpenWindow() As SettingsForm
+        Dim window As New SettingsForm()
+        ' The handles exist once the window is shown: selections and BeginInvoke need them.
+        For Each control As Control In New Control() {window}.Concat(AllControls(window))
+            Assert.NotEqual(IntPtr.Zero, control.Handle)
+        Next
+        Return window
+    End Function
+
+    Public Function Field(Of T)(window As Object, name As String) As T
+        Return DirectCast(GetPrivate(window, name), T)
+    End Function
+
+    Public Function StatusText(window As SettingsForm) As String
+        Return Field(Of Label)(window, "m_StatusLabel").Text
+    End Function
+
+    ''' <summary>Runs the work and closes every modal dialog it opens; returns the captions and texts the dialogs showed.</summary>
+    Public Function CloseDialogsWhile(work As Action) As List(Of String)
+        Dim seen As New List(Of String)
+        Using timer As New System.Windows.Forms.Timer() With {.Interval = 300}
+            AddHandler timer.Tick, Sub()
+                                       For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(form) form.Modal).ToList()
+                                           seen.Add(dialog.Text & ": " & String.Join(" | ", AllControls(dialog).Select(Function(control) control.Text)))
+                                           dialog.Close()
+                                       Next
+                                   End Sub
+            timer.Start()
+            work()
+        End Using
+        Return seen
+    End Function
+
+    Public Function AllControls(parent As Control) As IEnumerable(Of Control)
+        Return parent.Controls.Cast(Of Control)().SelectMany(Function(child) {child}.Concat(AllControls(child)))
     End Function
 End Module
