@@ -197,7 +197,13 @@ Public NotInheritable Class ProjectSearch
         Dim findData As New WIN32_FIND_DATA()
         ' Without a trailing separator, the call returns the folder's own entry rather than its
         ' contents.
-        Dim handle As IntPtr = FindFirstFile(folder.TrimEnd("\"c), findData)
+        Dim handle As IntPtr
+        Try
+            handle = FindFirstFile(folder.TrimEnd("\"c), findData)
+        Catch ex As EntryPointNotFoundException
+            ' Without the Windows find functions (under Mono) the type is not retrievable either.
+            Return True
+        End Try
         ' -1 is the invalid handle value returned on failure.
         If handle = New IntPtr(-1) Then
             ' A reparse point whose type is not retrievable is considered a link.

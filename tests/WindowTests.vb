@@ -66,6 +66,8 @@ Public Class WindowTests
         Dim found As String = MakeProject(Path.Combine(data, "sub"), "Found.elp")
         File.WriteAllText(Path.Combine(data, "Listed.edb", "Inside.elk"), "not searched")
         File.WriteAllText(Path.Combine(data, "Template.elt"), "not a project")
+        ' A linked folder leads to a folder searched already.
+        Process.Start(New ProcessStartInfo("ln", "-s """ & Path.Combine(data, "sub") & """ """ & Path.Combine(data, "link") & """") With {.UseShellExecute = False}).WaitForExit()
         Dim result As ProjectSearch.Result = ProjectSearch.Find({data}, CancellationToken.None, New ProjectSearch.Progress())
         Assert.Equal({listed, found}, result.Found.ToArray())
         Using dialog As New ProjectSearchDialog(New List(Of String) From {data}, {listed}, 5)
