@@ -9,7 +9,10 @@ Public NotInheritable Class ProductLifecycle
     Public Shared Sub ShowHelp(owner As IWin32Window, product As String, version As String, helpText As String)
         Using dialog As New Form() With {.Text = product & " " & version & " - Help", .ClientSize = New Size(760, 560), .StartPosition = FormStartPosition.CenterParent, .ShowInTaskbar = False}
             Dim textBox As New TextBox() With {.Text = helpText, .Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical, .WordWrap = True, .Dock = DockStyle.Fill}
+            Dim closeButton As New Button() With {.Text = "Close", .Dock = DockStyle.Bottom, .Height = 32, .DialogResult = DialogResult.Cancel}
             dialog.Controls.Add(textBox)
+            dialog.Controls.Add(closeButton)
+            dialog.CancelButton = closeButton
             dialog.ActiveControl = textBox
             textBox.Select(0, 0)
             dialog.ShowDialog(owner)
