@@ -66,14 +66,16 @@ Public Class ServiceTests
     Public Sub TheTaskDefinitionRunsTheProgramWithItsAccountAndTimeLimit()
         Dim settings As New BackupSettings() With {.TaskAccount = TaskAccountKind.LocalSystem, .StartTime = "22:00", .StopWaitingAt = "06:00", .EplanTimeoutMinutes = 60, .RunDays = "Mon,Fri"}
         Dim document As New XmlDocument()
-        document.LoadXml(ScheduledTask.BuildTaskXml(settings).Substring(ScheduledTask.BuildTaskXml(settings).IndexOf("<Task", StringComparison.Ordinal)))
+        Dim xml As String = ScheduledTask.BuildTaskXml(settings)
+        ' The declaration names UTF-16, as the file schtasks reads; the text itself is loaded here.
+        document.LoadXml(xml.Substring(xml.IndexOf("<Task", StringComparison.Ordinal)))
         Dim names As New XmlNamespaceManager(document.NameTable)
         names.AddNamespace("t", "http://schemas.microsoft.com/windows/2004/02/mit/task")
         Assert.Equal("S-1-5-18", document.SelectSingleNode("//t:Principal/t:UserId", names).InnerText)
         ' 8 hours of waiting, one hour of EPLAN and two hours to spare.
         Assert.Equal("PT11H", document.SelectSingleNode("//t:ExecutionTimeLimit", names).InnerText)
         Assert.Equal("/task", document.SelectSingleNode("//t:Exec/t:Arguments", names).InnerText)
-        Assert.Equal("every day", ScheduledTask.DescribeSchedule(New BackupSettings()).Split({"Default: "}, StringSplitOptions.None)(1).Split(" "c)(0) & " day")
+        Assert.Contains("Default: Mon, Fri at 22:00;", ScheduledTask.DescribeSchedule(settings))
 
         ' The other account is named as Windows resolves it, and its password is checked with Windows.
         settings.TaskAccount = TaskAccountKind.SpecificUser

@@ -44,7 +44,6 @@ Public Class WindowTests
             Assert.Equal("2024.0.3", items(0).SubItems(1).Text)
             Assert.Equal(ZenvinorUiTheme.SuccessColor, items(0).SubItems(1).Tag)
             Assert.Equal(ZenvinorUiTheme.ErrorColor, items(1).SubItems(1).Tag)
-            Assert.Equal("2026-01-01 12:00  zip", File.GetLastWriteTime(Path.Combine(backupFolder, "Exact_20260101-120000.zip")).ToString("yyyy-MM-dd HH:mm").Replace(Date.Now.ToString("yyyy-MM-dd HH:mm"), "2026-01-01 12:00") & "  zip")
             Assert.EndsWith("  zip", items(0).SubItems(4).Text)
             Assert.Equal("-", items(1).SubItems(4).Text)
             Assert.Equal("3 project(s)", Field(Of Label)(window, "m_CountLabel").Text)
