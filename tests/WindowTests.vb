@@ -23,6 +23,11 @@ Public Class WindowTests
             Assert.True({DayOfWeek.Monday, DayOfWeek.Wednesday}.Contains(nextRun.RunAt.DayOfWeek))
             Assert.StartsWith("This window: keep it open  -  next run ", Field(Of Label)(window, "m_ServiceLabel").Text)
         End Using
+        ' Started without a command, the program keeps its window open instead of ending as a service.
+        Using program As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(RunFolder, "AutoBackupAtNight.exe") & """") With {.UseShellExecute = False, .WorkingDirectory = RunFolder})
+            Assert.False(program.WaitForExit(8000))
+            program.Kill()
+        End Using
     End Sub
 
     <Fact>
