@@ -147,9 +147,9 @@ Public Class ReportMail
     ''' <summary>Formats a byte count size-dependently.</summary>
     Public Shared Function FormatSize(bytes As Long) As String
         If bytes < 0 Then Return String.Empty
-        ' Sizes below 1 MiB are shown in KB with a floor of 1, so 300 bytes and even 0 bytes both
-        ' read "1 KB". Number formatting follows the current culture.
-        If bytes < 1024 * 1024 Then Return $"{Math.Max(1.0, bytes / 1024.0):N0} KB"
+        ' Sizes below 1 MiB are shown in KB with a floor of 1 for any data, so 300 bytes read "1 KB"
+        ' and 0 bytes "0 KB". Number formatting follows the current culture.
+        If bytes < 1024 * 1024 Then Return $"{If(bytes = 0, 0.0, Math.Max(1.0, bytes / 1024.0)):N0} KB"
         ' For example, 5,242,880 bytes reads "5.0 MB".
         If bytes < 1024L * 1024 * 1024 Then Return $"{bytes / 1024.0 / 1024.0:N1} MB"
         Return $"{bytes / 1024.0 / 1024 / 1024:N2} GB"

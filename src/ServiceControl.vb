@@ -177,8 +177,9 @@ Public NotInheritable Class ServiceControl
             Directory.CreateDirectory(dataFolder)
             Directory.CreateDirectory(BackupSettings.GetLogFolder())
             Dim security As DirectorySecurity = Directory.GetAccessControl(dataFolder)
-            Dim builtInUsers As New SecurityIdentifier(WellKnownSidType.BuiltinUsersSid, Nothing)
-            security.AddAccessRule(New FileSystemAccessRule(builtInUsers, FileSystemRights.Modify, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow))
+            Dim account As String = RunAccount.GetEffectiveAccount(BackupSettings.Load())
+            Dim backupAccount As IdentityReference = If(account = "LocalSystem", New SecurityIdentifier(WellKnownSidType.LocalSystemSid, Nothing), CType(New NTAccount(account), IdentityReference))
+            security.AddAccessRule(New FileSystemAccessRule(backupAccount, FileSystemRights.Modify, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow))
             Directory.SetAccessControl(dataFolder, security)
         Catch ex As Exception
             output.AppendLine("WARNING: rights on " & BackupSettings.GetDataFolder() & " could not be set: " & ex.Message)

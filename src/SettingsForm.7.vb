@@ -75,6 +75,7 @@ Partial Public Class SettingsForm
         Dim reportHtml As String = ReportMail.BuildHtml(report)
 
         m_TestMailButton.Enabled = False
+        m_TestMailSending = True
         Me.UseWaitCursor = True
         SetStatus("Sending test mail to " & settings.MailTo & " via " & settings.SmtpServer & "...")
         AppendLog("--- Test mail ---")
@@ -98,6 +99,7 @@ Partial Public Class SettingsForm
 
     Private Sub TestMailFinished(settings As BackupSettings, failure As Exception)
 
+        m_TestMailSending = False
         Me.UseWaitCursor = False
         ' The button is re-enabled only when mail is switched on, not simply restored.
         m_TestMailButton.Enabled = m_MailCheck.Checked
@@ -228,8 +230,8 @@ Partial Public Class SettingsForm
 
     Private Sub FormClosingHandler(sender As Object, e As FormClosingEventArgs)
 
-        ' While an action runs, every close is refused, whatever the close reason.
-        If m_Busy Then
+        ' While an action or a test mail runs, every close is refused, whatever the close reason.
+        If m_Busy OrElse m_TestMailSending Then
             e.Cancel = True
             SetStatus("Wait until the running action has finished.")
             Return

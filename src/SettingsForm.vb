@@ -132,6 +132,7 @@ Partial Public Class SettingsForm
     Private m_SortDescending As Boolean
     Private m_NextRow As Integer
     Private m_Busy As Boolean
+    Private m_TestMailSending As Boolean
     Private ReadOnly m_WindowScheduleTimer As New System.Windows.Forms.Timer
     Private m_WindowRunActive As Boolean
     Private m_WindowRunCancel As ManualResetEvent

@@ -38,9 +38,10 @@ Public NotInheritable Class UncPath
 			' Only the drive part "X:" is looked up. The rest of the path is appended afterwards.
 			Dim rc As Integer = WNetGetConnection(path.Substring(0, 2), sb, remoteNameLength)
 			If rc = 0 Then
-				' The trailing backslash is trimmed to avoid a doubled one. For example,
-				' "\\server\share\" with "V:\data\a.elk" gives "\\server\share\data\a.elk".
-				Return sb.ToString().TrimEnd("\"c) & path.Substring(2)
+				' The trailing backslash is trimmed to avoid a doubled one, and one is added where the
+				' rest has none. For example, "\\server\share\" with "V:\data\a.elk" or "V:data\a.elk"
+				' gives "\\server\share\data\a.elk".
+				Return sb.ToString().TrimEnd("\"c) & If(path.Length > 2 AndAlso path(2) <> "\"c AndAlso path(2) <> "/"c, "\", String.Empty) & path.Substring(2)
 			End If
 		Catch
 			' Robust: any drive-letter lookup issue must not crash the backup.

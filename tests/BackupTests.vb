@@ -158,5 +158,22 @@ Public Class BackupTests
         Assert.True(received.Wait(30000))
         Assert.Contains("Test mail", received.Result)
         Assert.StartsWith("Sending mail '[CalnoVik] Test mail' to admin@example.com via 127.0.0.1:", lines(0))
+
+        ' The window's test mail keeps the window open until the send has finished.
+        Dim data As String = NewDataFolder()
+        received = StartSmtpListener(port)
+        WriteSettings(data, "MailEnabled=1", "SmtpServer=127.0.0.1", "SmtpPort=" & port.ToString(), "SmtpUser=backup", "MailFrom=backup@example.com", "MailTo=admin@example.com")
+        Using window As SettingsForm = OpenWindow()
+            CallPrivate(window, "SendTestMail")
+            Dim closing As New System.Windows.Forms.FormClosingEventArgs(System.Windows.Forms.CloseReason.UserClosing, False)
+            CallPrivate(window, "FormClosingHandler", window, closing)
+            Assert.True(closing.Cancel)
+            Assert.True(received.Wait(30000))
+            Assert.Single(CloseDialogsWhile(Sub() WaitFor(Function()
+                                                              System.Windows.Forms.Application.DoEvents()
+                                                              Return Not Field(Of Boolean)(window, "m_TestMailSending")
+                                                          End Function, 30)))
+            Assert.EndsWith("Test mail sent to admin@example.com.", StatusText(window))
+        End Using
     End Sub
 End Class
