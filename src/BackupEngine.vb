@@ -719,24 +719,24 @@ Public Class BackupEngine
                 Return result
             End If
 
-            Dim probleme As New List(Of String)
+            Dim problems As New List(Of String)
             For Each file As String In files
                 Dim problem As String = String.Empty
                 Select Case ProbeFile(file, problem)
                     Case 1
                         result.LockedFiles.Add(Path.GetFileName(file))
                     Case 2
-                        probleme.Add(Path.GetFileName(file) & ": " & problem)
+                        problems.Add(Path.GetFileName(file) & ": " & problem)
                 End Select
             Next
 
             ' One locked file decides InUse, even when other files had errors.
             If result.LockedFiles.Count > 0 Then
                 result.State = ProjectState.InUse
-            ElseIf probleme.Count > 0 Then
+            ElseIf problems.Count > 0 Then
                 result.State = ProjectState.Unknown
                 ' Only the first three problems are kept for the message.
-                result.Message = String.Join("; ", probleme.Take(3))
+                result.Message = String.Join("; ", problems.Take(3))
             Else
                 result.State = ProjectState.Free
             End If
@@ -1120,27 +1120,27 @@ Public Class BackupEngine
     ''' </summary>
     Private Function BackupAsZip(projectFile As String, backupFolder As String, ByRef archiveFile As String) As BackupOutcome
         Dim projectName As String = GetProjectName(projectFile)
-        Dim backupEdbFolder As String = ResolveEdbFolder(projectFile)
+        Dim edbFolder As String = ResolveEdbFolder(projectFile)
 
-        Dim archiveDate As String = CreateArchiveBase(backupFolder, projectName)
+        Dim archiveBase As String = CreateArchiveBase(backupFolder, projectName)
 
-        Dim targetFile As String = Path.Combine(backupFolder, archiveDate & ".zip")
+        Dim targetFile As String = Path.Combine(backupFolder, archiveBase & ".zip")
         ' The ZIP is written under a ".partial" name and renamed only after validation, so a
         ' complete-looking .zip never holds a broken archive.
         Dim partialFile As String = targetFile & ".partial"
         Dim start As Date = Date.Now
         Dim entries As Integer = 0
 
-        Dim includeEdb As Boolean = Directory.Exists(backupEdbFolder)
-        Log(projectName & ": starting ZIP copy of " & projectFile & If(includeEdb, " and " & backupEdbFolder, " (no .edb folder)") & " to " & targetFile)
+        Dim includeEdb As Boolean = Directory.Exists(edbFolder)
+        Log(projectName & ": starting ZIP copy of " & projectFile & If(includeEdb, " and " & edbFolder, " (no .edb folder)") & " to " & targetFile)
         SetProgressPhase(projectFile, "ZIP copy")
 
         Try
             Dim files() As String = If(includeEdb,
-                Directory.GetFiles(backupEdbFolder, "*", SearchOption.AllDirectories), New String() {})
+                Directory.GetFiles(edbFolder, "*", SearchOption.AllDirectories), New String() {})
             ' The entry folder uses the .edb folder's own name, which can differ from the project
             ' name when the project file points to another folder.
-            Dim backupFolderEdbFolder As String = Path.GetFileName(backupEdbFolder.TrimEnd("\"c))
+            Dim edbFolderName As String = Path.GetFileName(edbFolder.TrimEnd("\"c))
 
             Using archiveStream As New FileStream(partialFile, FileMode.Create, FileAccess.ReadWrite, FileShare.None),
                   archive As New ZipArchive(archiveStream, ZipArchiveMode.Create)
@@ -1154,8 +1154,8 @@ Public Class BackupEngine
                     End If
                     ' Example: .edb folder "C:\P\A.edb" and file "C:\P\A.edb\sub\x.eod" give the
                     ' entry "A.edb/sub/x.eod". ZIP entry names use forward slashes.
-                    Dim relativePath As String = file.Substring(backupEdbFolder.TrimEnd("\"c).Length).TrimStart("\"c)
-                    AddFileToZip(archive, file, backupFolderEdbFolder & "/" & relativePath.Replace("\"c, "/"c))
+                    Dim relativePath As String = file.Substring(edbFolder.TrimEnd("\"c).Length).TrimStart("\"c)
+                    AddFileToZip(archive, file, edbFolderName & "/" & relativePath.Replace("\"c, "/"c))
                     ' The step total is the .edb files plus the project file itself.
                     entries += 1
                     ' Reports the progress continuously so that the progress

@@ -53,7 +53,7 @@ Public Class ReportMail
         Public Property StartedAt As Date = Date.Now
         Public Property FinishedAt As Date = Date.Now
         Public Property Rows As New List(Of ProjectRow)
-        ''' <summary>Every product warning and error of the run - shown in a yellow box.</summary>
+        ''' <summary>Every warning and error of the run - shown in a yellow box.</summary>
         Public Property Messages As New List(Of String)
     End Class
 
@@ -247,8 +247,8 @@ Public Class ReportMail
         If runReport.Messages.Count > 0 Then
             text.AppendLine()
             text.AppendLine("Warnings and errors:")
-            For Each product In runReport.Messages
-                text.AppendLine("  " & product)
+            For Each message In runReport.Messages
+                text.AppendLine("  " & message)
             Next
         End If
         text.AppendLine()
@@ -355,12 +355,12 @@ Public Class ReportMail
             html.Append("</tr>")
         Next
         html.Append("</table></td></tr>")
-        ' All product warnings and errors of the run are shown in a yellow box.
+        ' All warnings and errors of the run are shown in a yellow box.
         If runReport.Messages.Count > 0 Then
             html.Append($"<tr><td style=""padding:12px 24px 4px 24px;""><table role=""presentation"" width=""100%"" cellpadding=""0"" cellspacing=""0"" border=""0""><tr><td bgcolor=""{KindBackColors(2)}"" style=""background:{KindBackColors(2)};border-left:4px solid {KindBarColors(2)};padding:10px 14px;font-family:{FontFamily};"">")
             html.Append($"<div style=""font-weight:bold;color:{KindTextColors(2)};font-size:13px;padding-bottom:4px;"">Warnings and errors</div>")
-            For Each product In runReport.Messages
-                html.Append($"<div style=""font-size:12px;color:{TextColor};padding:2px 0;"">{Encode(product)}</div>")
+            For Each message In runReport.Messages
+                html.Append($"<div style=""font-size:12px;color:{TextColor};padding:2px 0;"">{Encode(message)}</div>")
             Next
             html.Append("</td></tr></table></td></tr>")
         End If

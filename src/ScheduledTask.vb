@@ -50,14 +50,14 @@ Public NotInheritable Class ScheduledTask
             ' Written as UTF-16 to match the encoding declared in the XML header.
             File.WriteAllText(xmlPath, BuildTaskXml(settings), System.Text.Encoding.Unicode)
             ' /F replaces an existing task of the same name.
-            Dim exit_ = RunSchtasks("/Create /F /TN """ & TaskName & """ /XML """ & xmlPath & """", output, True)
-            If exit_ = 0 Then
+            Dim exitCode = RunSchtasks("/Create /F /TN """ & TaskName & """ /XML """ & xmlPath & """", output, True)
+            If exitCode = 0 Then
                 Dim who = If(settings.TaskAccount = TaskAccountKind.LocalSystem,
                              "runs as Local System (also when nobody is signed in)",
                              "runs as " & RunAccount.GetEffectiveAccount(settings) & " while signed in")
                 output.AppendLine($"Scheduled task '{TaskName}' created: {DescribeSchedule(settings)}, {who}.")
             End If
-            Return exit_
+            Return exitCode
         Finally
             Try
                 File.Delete(xmlPath)
@@ -68,11 +68,11 @@ Public NotInheritable Class ScheduledTask
 
     Private Shared Function CreateWithPassword(settings As BackupSettings, output As StringBuilder) As Integer
         Dim account = RunAccount.GetEffectiveAccount(settings)
-        Dim unused As String = String.Empty
-        Dim password = RunAccount.TakePendingPassword(unused)
-        ' An empty password aborts with exit code 1 and the reason returned in unused.
+        Dim detail As String = String.Empty
+        Dim password = RunAccount.TakePendingPassword(detail)
+        ' An empty password aborts with exit code 1 and the reason returned in detail.
         If password.Length = 0 Then
-            output.AppendLine("The task for " & account & " was not created: " & unused & ".")
+            output.AppendLine("The task for " & account & " was not created: " & detail & ".")
             Return 1
         End If
 
@@ -161,21 +161,21 @@ Public NotInheritable Class ScheduledTask
             output.AppendLine("The scheduled task does not exist.")
             Return 0
         End If
-        Dim exit_ = RunSchtasks("/Delete /F /TN """ & TaskName & """", output, True)
-        If exit_ = 0 Then
+        Dim exitCode = RunSchtasks("/Delete /F /TN """ & TaskName & """", output, True)
+        If exitCode = 0 Then
             output.AppendLine("Scheduled task removed. Settings, logs and backups are kept.")
         End If
-        Return exit_
+        Return exitCode
     End Function
 
     ''' <summary>Triggers an immediate run via schtasks.exe.</summary>
     Public Shared Function RunNow(output As StringBuilder) As Integer
         LicenseService.RequireUnattended()
-        Dim exit_ = RunSchtasks("/Run /TN """ & TaskName & """", output, True)
-        If exit_ = 0 Then
+        Dim exitCode = RunSchtasks("/Run /TN """ & TaskName & """", output, True)
+        If exitCode = 0 Then
             output.AppendLine("Scheduled task started; its progress is shown in the window.")
         End If
-        Return exit_
+        Return exitCode
     End Function
 
     Public Shared Function DescribeSchedule(settings As BackupSettings) As String

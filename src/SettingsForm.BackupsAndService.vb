@@ -20,16 +20,16 @@ Partial Public Class SettingsForm
     Private Sub RefreshLastBackups()
         Dim Settings As BackupSettings = CollectSettings()
         For Each Item As ListViewItem In m_ProjectList.Items
-            Dim LatestItem As FileInfo = BackupEngine.FindLatestBackup(Settings, CStr(Item.Tag))
+            Dim LatestBackup As FileInfo = BackupEngine.FindLatestBackup(Settings, CStr(Item.Tag))
             ' A zip backup is marked "zip" in the info colour. Any other backup shows its
             ' extension in lower case without the dot, e.g. ".ELK" becomes "elk".
-            Dim IsZip As Boolean = (LatestItem IsNot Nothing AndAlso LatestItem.Extension.Equals(".zip", StringComparison.OrdinalIgnoreCase))
-            Item.SubItems(4).Text = If(LatestItem Is Nothing,
+            Dim IsZip As Boolean = (LatestBackup IsNot Nothing AndAlso LatestBackup.Extension.Equals(".zip", StringComparison.OrdinalIgnoreCase))
+            Item.SubItems(4).Text = If(LatestBackup Is Nothing,
                 "-",
-                LatestItem.LastWriteTime.ToString("yyyy-MM-dd HH:mm") & If(IsZip, "  zip", "  " & LatestItem.Extension.TrimStart(CChar(".")).ToLowerInvariant()))
+                LatestBackup.LastWriteTime.ToString("yyyy-MM-dd HH:mm") & If(IsZip, "  zip", "  " & LatestBackup.Extension.TrimStart(CChar(".")).ToLowerInvariant()))
             ' The cell colour is kept in the subitem's Tag and read by ListDrawSubItem.
             Item.SubItems(4).Tag =
-                If(LatestItem Is Nothing,
+                If(LatestBackup Is Nothing,
                     ZenvinorUiTheme.MutedTextColor,
                     If(IsZip, ZenvinorUiTheme.InfoColor, ZenvinorUiTheme.SuccessColor))
         Next

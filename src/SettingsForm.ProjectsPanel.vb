@@ -125,8 +125,8 @@ Partial Public Class SettingsForm
         m_ActionButtons.Add(scheduleButton)
         buttons.Controls.Add(scheduleButton)
         ' Button widths fit their texts, measured with TextRenderer.MeasureText
-        For Each helpButton As Button In buttons.Controls.OfType(Of Button)()
-            helpButton.Width = TextRenderer.MeasureText(helpButton.Text, helpButton.Font).Width + 26
+        For Each actionButton As Button In buttons.Controls.OfType(Of Button)()
+            actionButton.Width = TextRenderer.MeasureText(actionButton.Text, actionButton.Font).Width + 26
         Next
 
         buttons.Controls.Add(m_CountLabel)

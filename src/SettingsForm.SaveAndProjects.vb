@@ -99,9 +99,9 @@ Partial Public Class SettingsForm
         End If
         ' The main schedule is checked first, then each project's own schedule, with the project
         ' name put in front of any error.
-        Dim questionError As String = ProjectSchedule.Validate(settings)
-        If questionError.Length > 0 Then
-            Return questionError
+        Dim mainError As String = ProjectSchedule.Validate(settings)
+        If mainError.Length > 0 Then
+            Return mainError
         End If
         For Each schedule As ProjectSchedule In settings.ProjectSchedules
             Dim scheduleError As String = ProjectSchedule.Validate(schedule.ToSettings())
@@ -243,19 +243,19 @@ Partial Public Class SettingsForm
         Next
         ' Run mode index 1 is the service and index 2 is this window; the account fields are
         ' disabled in window mode.
-        Dim serviceMode As Boolean = (m_RunModeCombo.SelectedIndex = 1)
+        Dim taskMode As Boolean = (m_RunModeCombo.SelectedIndex = 1)
         Dim windowMode As Boolean = (m_RunModeCombo.SelectedIndex = 2)
         m_TaskAccountCombo.Enabled = Not windowMode
         ' The account name box is active only for account choice 2, the specific user.
         m_RunAsUserBox.Enabled = Not windowMode AndAlso m_TaskAccountCombo.SelectedIndex = 2
-        m_TaskWakeCheck.Enabled = serviceMode
+        m_TaskWakeCheck.Enabled = taskMode
 
-        Dim shellBackup As Boolean = (m_MethodCombo.SelectedIndex <> 2)
+        Dim eplanBackup As Boolean = (m_MethodCombo.SelectedIndex <> 2)
         For Each eplanControl As Control In New Control() {
             m_EplanSelectionCombo, m_VariantBox, m_TimeoutBox, m_ExternalDocsCheck, m_ImagesCheck}
-            eplanControl.Enabled = shellBackup
+            eplanControl.Enabled = eplanBackup
         Next
-        Dim useExe As Boolean = shellBackup AndAlso m_EplanSelectionCombo.SelectedIndex = 1
+        Dim useExe As Boolean = eplanBackup AndAlso m_EplanSelectionCombo.SelectedIndex = 1
         m_EplanExeBox.Enabled = useExe
         ' The browse button may still be Nothing here, so it is only set when present.
         If m_BrowseEplanButton IsNot Nothing Then

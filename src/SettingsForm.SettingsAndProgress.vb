@@ -212,7 +212,7 @@ Partial Public Class SettingsForm
 
     Private Function BuildProgressPanel() As Panel
         ' Height 50 = 20 text + 20 bar row + 2 top and 8 bottom padding.
-        Dim xContainer = New Panel With {
+        Dim progressPanel = New Panel With {
             .Dock = DockStyle.Top, .Height = 50,
             .Padding = New Padding(0, 2, 0, 8)
         }
@@ -223,12 +223,12 @@ Partial Public Class SettingsForm
         m_ProgressText.AutoEllipsis = True
         m_ProgressText.ForeColor = ZenvinorUiTheme.MutedTextColor
 
-        Dim xRow = New Panel With {.Dock = DockStyle.Top, .Height = 20}
+        Dim barRow = New Panel With {.Dock = DockStyle.Top, .Height = 20}
         ' Padding 4 above and below leaves a 12 px bar in the 20 px row. The 12 on the right
         ' separates it from the detail text.
-        Dim xBarWrap = New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(0, 4, 12, 4)}
+        Dim barWrap = New Panel With {.Dock = DockStyle.Fill, .Padding = New Padding(0, 4, 12, 4)}
         m_ProgressBar.Dock = DockStyle.Fill
-        xBarWrap.Controls.Add(m_ProgressBar)
+        barWrap.Controls.Add(m_ProgressBar)
         m_ProgressDetail.AutoSize = False
         m_ProgressDetail.Dock = DockStyle.Right
         m_ProgressDetail.Width = 170
@@ -236,13 +236,13 @@ Partial Public Class SettingsForm
         m_ProgressDetail.ForeColor = ZenvinorUiTheme.MutedTextColor
         ' The Fill panel is added before the Right label so the label is docked first and the bar
         ' fills what is left.
-        xRow.Controls.Add(xBarWrap)
-        xRow.Controls.Add(m_ProgressDetail)
+        barRow.Controls.Add(barWrap)
+        barRow.Controls.Add(m_ProgressDetail)
 
-        xContainer.Controls.Add(xRow)
+        progressPanel.Controls.Add(barRow)
         ' Top-docked controls added later sit higher, so the text line ends up above the bar row.
-        xContainer.Controls.Add(m_ProgressText)
-        Return xContainer
+        progressPanel.Controls.Add(m_ProgressText)
+        Return progressPanel
     End Function
 
     ''' <summary>
@@ -257,140 +257,140 @@ Partial Public Class SettingsForm
     End Sub
 
     Private Sub RefreshBackupStatus()
-        Dim xStatus As Dictionary(Of String, ProjectRunStatus) = ProjectRunStatus.LoadAll()
+        Dim statuses As Dictionary(Of String, ProjectRunStatus) = ProjectRunStatus.LoadAll()
         ' With no status data the list is left as it is and nothing is repainted.
-        If xStatus Is Nothing Then Return
+        If statuses Is Nothing Then Return
 
-        Dim xProgress = RunProgress.Load()
+        Dim progress = RunProgress.Load()
         ' An interrupted run counts as not running, even if its progress still says Running. Its
         ' non-final projects then show "Not finished".
-        Dim xRunning = xProgress IsNot Nothing AndAlso xProgress.Running AndAlso
-            Not xProgress.IsInterrupted()
-        Dim xChanged As Boolean = False
+        Dim running = progress IsNot Nothing AndAlso progress.Running AndAlso
+            Not progress.IsInterrupted()
+        Dim changed As Boolean = False
 
-        For Each xItem As ListViewItem In m_ProjectList.Items
-            Dim xRecord As ProjectRunStatus = Nothing
-            Dim xText As String = "-"
-            Dim xColor As Color = ZenvinorUiTheme.MutedTextColor
-            Dim xTip As String = String.Empty
+        For Each item As ListViewItem In m_ProjectList.Items
+            Dim record As ProjectRunStatus = Nothing
+            Dim statusText As String = "-"
+            Dim statusColor As Color = ZenvinorUiTheme.MutedTextColor
+            Dim tip As String = String.Empty
 
             ' Each item's Tag must hold its status key. Projects without a record keep "-" in the
             ' muted colour.
-            If xStatus.TryGetValue(CStr(xItem.Tag), xRecord) Then
+            If statuses.TryGetValue(CStr(item.Tag), record) Then
                 ' Today gives "02:15". Any other day gives the weekday, e.g. "Mon 02:15", with
                 ' invariant day names so the text does not depend on the Windows language.
-                Dim xWhen As String = If(xRecord.Time.Date = DateTime.Today, xRecord.Time.ToString("HH:mm"), xRecord.Time.ToString("ddd HH:mm", CultureInfo.InvariantCulture))
-                xTip = xRecord.Detail
+                Dim timeText As String = If(record.Time.Date = DateTime.Today, record.Time.ToString("HH:mm"), record.Time.ToString("ddd HH:mm", CultureInfo.InvariantCulture))
+                tip = record.Detail
 
                 ' A non-final result from a run that is no longer marked as running
                 ' got stuck (e.g. the backup process was killed on shutdown). A
                 ' scheduled check of an in-use project is not stuck and keeps its
                 ' status.
-                If Not xRecord.IsFinal() AndAlso Not xRunning AndAlso Not xRecord.Detail.Contains("; next scheduled check") Then
-                    xText = "Not finished (run stopped)"
-                    xColor = ZenvinorUiTheme.WarningColor
+                If Not record.IsFinal() AndAlso Not running AndAlso Not record.Detail.Contains("; next scheduled check") Then
+                    statusText = "Not finished (run stopped)"
+                    statusColor = ZenvinorUiTheme.WarningColor
                 Else
-                    Select Case xRecord.State
+                    Select Case record.State
                         Case "Pending"
-                            xText = "Queued"
+                            statusText = "Queued"
                         Case "Checking"
-                            xText = "Checking users..."
-                            xColor = ZenvinorUiTheme.AccentHoverColor
+                            statusText = "Checking users..."
+                            statusColor = ZenvinorUiTheme.AccentHoverColor
                         Case "Confirming"
-                            xText = "Confirming no users..."
-                            xColor = ZenvinorUiTheme.AccentHoverColor
+                            statusText = "Confirming no users..."
+                            statusColor = ZenvinorUiTheme.AccentHoverColor
                         Case "InUse"
                             ' An in-use project keeps its "check again" schedule, so
                             ' a user who left shortly before midnight gets backed up
                             ' on the next run.
-                            xText = "Waiting: in use " & xWhen
-                            xColor = ZenvinorUiTheme.WarningColor
+                            statusText = "Waiting: in use " & timeText
+                            statusColor = ZenvinorUiTheme.WarningColor
                         Case "BackingUp"
                             ' Live per-project progress from the run progress (while
                             ' this run still works on this exact project): the ZIP is
                             ' the slow part on large projects, and the EPLAN phase
                             ' shows how long EPLAN has been working.
-                            xText = "Backing up..."
-                            xColor = ZenvinorUiTheme.AccentHoverColor
+                            statusText = "Backing up..."
+                            statusColor = ZenvinorUiTheme.AccentHoverColor
                             ' The running project is matched on the item text, case-insensitively,
                             ' not on the Tag key.
-                            If xRunning AndAlso String.Equals(xProgress.CurrentProject, xItem.Text, StringComparison.OrdinalIgnoreCase) Then
+                            If running AndAlso String.Equals(progress.CurrentProject, item.Text, StringComparison.OrdinalIgnoreCase) Then
                                 ' ZIP progress takes precedence over the EPLAN phase. SubTotal > 0
                                 ' keeps a "0/0" from showing, e.g. "ZIP 120/450".
-                                If xProgress.SubTotal > 0 Then
-                                    xText = $"Backing up: ZIP {xProgress.SubDone}/{xProgress.SubTotal}"
-                                    xColor = ZenvinorUiTheme.InfoColor
-                                ElseIf xProgress.Phase.StartsWith("EPLAN", StringComparison.OrdinalIgnoreCase) Then
+                                If progress.SubTotal > 0 Then
+                                    statusText = $"Backing up: ZIP {progress.SubDone}/{progress.SubTotal}"
+                                    statusColor = ZenvinorUiTheme.InfoColor
+                                ElseIf progress.Phase.StartsWith("EPLAN", StringComparison.OrdinalIgnoreCase) Then
                                     ' The duration grows on every tick because it is measured from
                                     ' PhaseStartedAt to now.
-                                    xText = "Backing up: EPLAN " & FormatDuration(DateTime.Now - xProgress.PhaseStartedAt)
+                                    statusText = "Backing up: EPLAN " & FormatDuration(DateTime.Now - progress.PhaseStartedAt)
                                 End If
                             End If
                         Case "OK"
                             ' A skipped (time out) or copy-only project got a ZIP; its
                             ' deviation from the EPLAN backup is colour-coded.
-                            Dim xIsZip As Boolean = xRecord.Detail.EndsWith(".zip", StringComparison.OrdinalIgnoreCase)
-                            xText = "OK  " & xWhen & If(xIsZip, "  (zip)", "  (zw1)")
-                            xColor = If(xIsZip, ZenvinorUiTheme.InfoColor, ZenvinorUiTheme.SuccessColor)
+                            Dim isZip As Boolean = record.Detail.EndsWith(".zip", StringComparison.OrdinalIgnoreCase)
+                            statusText = "OK  " & timeText & If(isZip, "  (zip)", "  (zw1)")
+                            statusColor = If(isZip, ZenvinorUiTheme.InfoColor, ZenvinorUiTheme.SuccessColor)
                         Case "Failed"
-                            xText = "Failed  " & xWhen
-                            xColor = ZenvinorUiTheme.ErrorColor
+                            statusText = "Failed  " & timeText
+                            statusColor = ZenvinorUiTheme.ErrorColor
                         Case "Skipped"
-                            xText = "Skipped: in use  " & xWhen
-                            xColor = ZenvinorUiTheme.WarningColor
+                            statusText = "Skipped: in use  " & timeText
+                            statusColor = ZenvinorUiTheme.WarningColor
                         Case "NotFound"
-                            xText = "Not found  " & xWhen
-                            xColor = ZenvinorUiTheme.ErrorColor
+                            statusText = "Not found  " & timeText
+                            statusColor = ZenvinorUiTheme.ErrorColor
                         Case "Stopped"
-                            xText = "Stopped  " & xWhen
-                            xColor = ZenvinorUiTheme.WarningColor
+                            statusText = "Stopped  " & timeText
+                            statusColor = ZenvinorUiTheme.WarningColor
                         Case "NotLicensed"
-                            xText = "Not licensed  " & xWhen
-                            xColor = ZenvinorUiTheme.WarningColor
+                            statusText = "Not licensed  " & timeText
+                            statusColor = ZenvinorUiTheme.WarningColor
                         Case Else
                             ' Unknown states show their raw name in the muted colour.
-                            xText = xRecord.State
+                            statusText = record.State
                     End Select
                 End If
             End If
 
             ' While a run is active, "Now" shows the user situation found by the
             ' run check; otherwise it follows the live scan.
-            If xRunning AndAlso xRecord IsNot Nothing Then
-                Dim xNow As String = String.Empty
-                Dim xNowColor As Color = ZenvinorUiTheme.MutedTextColor
-                Select Case xRecord.State
+            If running AndAlso record IsNot Nothing Then
+                Dim usersText As String = String.Empty
+                Dim usersColor As Color = ZenvinorUiTheme.MutedTextColor
+                Select Case record.State
                     Case "InUse", "Skipped"
-                        xNow = "In use (run check)  " & xRecord.Time.ToString("HH:mm")
-                        xNowColor = ZenvinorUiTheme.WarningColor
+                        usersText = "In use (run check)  " & record.Time.ToString("HH:mm")
+                        usersColor = ZenvinorUiTheme.WarningColor
                     Case "Confirming", "BackingUp", "OK"
-                        xNow = "No users (run check)  " & xRecord.Time.ToString("HH:mm")
-                        xNowColor = ZenvinorUiTheme.SuccessColor
+                        usersText = "No users (run check)  " & record.Time.ToString("HH:mm")
+                        usersColor = ZenvinorUiTheme.SuccessColor
                 End Select
                 ' Items must have at least four sub-items: index 2 is "Now" and index 3 is the
                 ' status.
-                Dim xNowItem = xItem.SubItems(2)
-                If xNow.Length > 0 AndAlso xNowItem.Text <> xNow Then
-                    xNowItem.Text = xNow
-                    xNowItem.Tag = xNowColor
-                    xChanged = True
+                Dim usersItem = item.SubItems(2)
+                If usersText.Length > 0 AndAlso usersItem.Text <> usersText Then
+                    usersItem.Text = usersText
+                    usersItem.Tag = usersColor
+                    changed = True
                 End If
             End If
 
-            Dim xItemStatus = xItem.SubItems(3)
+            Dim statusItem = item.SubItems(3)
             ' Text and colour are compared before writing so that unchanged items do not force a
             ' repaint. A tag that is not yet a Color always counts as changed.
-            If xItemStatus.Text <> xText OrElse Not TypeOf xItemStatus.Tag Is Color OrElse CType(xItemStatus.Tag, Color) <> xColor Then
-                xItemStatus.Text = xText
-                xItemStatus.Tag = xColor
-                xChanged = True
+            If statusItem.Text <> statusText OrElse Not TypeOf statusItem.Tag Is Color OrElse CType(statusItem.Tag, Color) <> statusColor Then
+                statusItem.Text = statusText
+                statusItem.Tag = statusColor
+                changed = True
             End If
             ' With an empty detail, the previous tooltip stays on the item.
-            If xTip.Length > 0 Then xItem.ToolTipText = xItem.Text & ": " & xText & " - " & xTip & GetVersionTip(xItem)
+            If tip.Length > 0 Then item.ToolTipText = item.Text & ": " & statusText & " - " & tip & GetVersionTip(item)
         Next
 
         ' Owner-drawn items are not repainted automatically.
-        If xChanged Then m_ProjectList.Invalidate()
+        If changed Then m_ProjectList.Invalidate()
     End Sub
 
 #End Region
