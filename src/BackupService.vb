@@ -17,7 +17,7 @@ Public Class BackupService
     Private m_Worker As Thread
 
     Public Sub New()
-        ServiceName = "CalnoVikAtNight"
+        ServiceName = BackupSettings.ServiceName
         CanStop = True
         CanShutdown = True
         AutoLog = True

@@ -67,8 +67,8 @@ Public NotInheritable Class LicenseDialog
 						detail.Add("Grace days          " & info.GraceDays.ToString())
 						detail.Add("Bound to computer   " & If(info.MachineId.Length > 0, "yes", "no (any computer)"))
 					ElseIf info.State = LicenseState.Trial Then
-						' The trial total is fixed text here and is not read from the license.
-						detail.Add("Trial days left     " & info.TrialDaysLeft.ToString() & " of " & 14.ToString())
+						' The trial total is the fixed trial length; it is not read from the license.
+						detail.Add("Trial days left     " & info.TrialDaysLeft.ToString() & " of " & LicenseService.TrialDays.ToString())
 					End If
 					detail.Add("Max projects        " & info.MaxProjects.ToString())
 					If info.LicenseId.Length > 0 Then detail.Add("License ID          " & info.LicenseId)
@@ -141,8 +141,8 @@ Public NotInheritable Class LicenseDialog
 						Return
 					End If
 					If MessageBox.Show(licenseForm, "Remove the license from this computer?" & Environment.NewLine & Environment.NewLine &
-						"The program continues in Free mode (" & 3.ToString() & " projects, " &
-						2.ToString() & " EPLAN versions); there is no new trial. Settings, logs and backups are not deleted. " &
+						"The program continues in Free mode (" & LicenseService.FreeMaxProjects.ToString() & " projects, " &
+						LicenseService.FreeMaxEplanVersions.ToString() & " EPLAN versions); there is no new trial. Settings, logs and backups are not deleted. " &
 						"Keep the .lic file to activate it again.", "License", MessageBoxButtons.YesNo, MessageBoxIcon.Warning,
 						MessageBoxDefaultButton.Button2) = DialogResult.Yes Then
 						Try

@@ -176,13 +176,13 @@ Public Class ReportMail
     ''' <summary>The stoplight color of an age - up to one day old green, up to one week old orange, older or no backup red.</summary>
     Private Shared Function GetAgeColor(moment As Date, reference As Date) As String
         ' No backup at all gets the same red as a very old one.
-        If moment = Nothing Then Return KindTextColors(3)
+        If moment = Nothing Then Return KindTextColors(CInt(ResultKind.Failed))
         Dim days = (reference.Date - moment.Date).TotalDays
         ' One day old still counts as green, so "yesterday" is green. Ages of 2 to 6 days are
         ' orange and 7 or more are red.
-        If days <= 1 Then Return KindTextColors(0)
-        If days < 7 Then Return KindTextColors(2)
-        Return KindTextColors(3)
+        If days <= 1 Then Return KindTextColors(CInt(ResultKind.OkEplan))
+        If days < 7 Then Return KindTextColors(CInt(ResultKind.InUse))
+        Return KindTextColors(CInt(ResultKind.Failed))
     End Function
 
     Private Shared Function GetTypeText(projectFile As String) As String
@@ -294,8 +294,8 @@ Public Class ReportMail
         ' At a real run: the quantity tiles - backed up projects, not backed up, written data, duration.
         If Not runReport.IsTest Then
             html.Append("<tr><td style=""padding:16px 18px 4px 18px;""><table role=""presentation"" width=""100%"" cellpadding=""0"" cellspacing=""0"" border=""0""><tr>")
-            AppendTile(html, ok.ToString, "backed up", KindTextColors(0))
-            AppendTile(html, failed.ToString, "not backed up", If(failed = 0, MutedColor, KindTextColors(3)))
+            AppendTile(html, ok.ToString, "backed up", KindTextColors(CInt(ResultKind.OkEplan)))
+            AppendTile(html, failed.ToString, "not backed up", If(failed = 0, MutedColor, KindTextColors(CInt(ResultKind.Failed))))
             ' Only successful rows with a known size are summed.
             AppendTile(html, FormatSize(runReport.Rows.Where(Function(item) IsOk(item) AndAlso item.ArchiveBytes > 0).Sum(Function(item) item.ArchiveBytes)), "written", TextColor)
             AppendTile(html, FormatDuration(runReport.FinishedAt - runReport.StartedAt), "duration", TextColor)
@@ -357,8 +357,8 @@ Public Class ReportMail
         html.Append("</table></td></tr>")
         ' All warnings and errors of the run are shown in a yellow box.
         If runReport.Messages.Count > 0 Then
-            html.Append($"<tr><td style=""padding:12px 24px 4px 24px;""><table role=""presentation"" width=""100%"" cellpadding=""0"" cellspacing=""0"" border=""0""><tr><td bgcolor=""{KindBackColors(2)}"" style=""background:{KindBackColors(2)};border-left:4px solid {KindBarColors(2)};padding:10px 14px;font-family:{FontFamily};"">")
-            html.Append($"<div style=""font-weight:bold;color:{KindTextColors(2)};font-size:13px;padding-bottom:4px;"">Warnings and errors</div>")
+            html.Append($"<tr><td style=""padding:12px 24px 4px 24px;""><table role=""presentation"" width=""100%"" cellpadding=""0"" cellspacing=""0"" border=""0""><tr><td bgcolor=""{KindBackColors(CInt(ResultKind.InUse))}"" style=""background:{KindBackColors(CInt(ResultKind.InUse))};border-left:4px solid {KindBarColors(CInt(ResultKind.InUse))};padding:10px 14px;font-family:{FontFamily};"">")
+            html.Append($"<div style=""font-weight:bold;color:{KindTextColors(CInt(ResultKind.InUse))};font-size:13px;padding-bottom:4px;"">Warnings and errors</div>")
             For Each message In runReport.Messages
                 html.Append($"<div style=""font-size:12px;color:{TextColor};padding:2px 0;"">{Encode(message)}</div>")
             Next

@@ -13,7 +13,7 @@ Public NotInheritable Class ServiceControl
     End Sub
 
     Public Shared Function IsInstalled() As Boolean
-        Return ServiceController.GetServices().Any(Function(service) String.Equals(service.ServiceName, "CalnoVikAtNight", StringComparison.OrdinalIgnoreCase))
+        Return ServiceController.GetServices().Any(Function(service) String.Equals(service.ServiceName, BackupSettings.ServiceName, StringComparison.OrdinalIgnoreCase))
     End Function
 
     Public Shared Function GetStatus(ByRef running As Boolean) As String
@@ -22,7 +22,7 @@ Public NotInheritable Class ServiceControl
             If Not ServiceControl.IsInstalled() Then
                 Return "Not installed"
             End If
-            Using service As New ServiceController("CalnoVikAtNight")
+            Using service As New ServiceController(BackupSettings.ServiceName)
                 running = (service.Status = ServiceControllerStatus.Running)
                 Return service.Status.ToString()
             End Using
@@ -33,7 +33,7 @@ Public NotInheritable Class ServiceControl
 
     Public Shared Function GetServiceAccount() As String
         Try
-            Using key = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\CalnoVikAtNight")
+            Using key = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & BackupSettings.ServiceName)
                 If key IsNot Nothing Then
                     Return Convert.ToString(key.GetValue("ObjectName", String.Empty))
                 End If
@@ -84,19 +84,19 @@ Public NotInheritable Class ServiceControl
 
         PrepareDataFolder(output)
         If ServiceControl.IsInstalled() Then
-            If RunSc(String.Format("config {0} binPath= ""{1}"" start= delayed-auto DisplayName= ""{2}""", "CalnoVikAtNight", commandLine, "CalnoVik"), output) <> 0 Then
+            If RunSc(String.Format("config {0} binPath= ""{1}"" start= delayed-auto DisplayName= ""{2}""", BackupSettings.ServiceName, commandLine, BackupSettings.ServiceDisplayName), output) <> 0 Then
                 Return 1
             End If
             output.AppendLine("Service already installed; program path updated to " & programFile)
         Else
-            If RunSc(String.Format("create {0} binPath= ""{1}"" start= delayed-auto DisplayName= ""{2}""", "CalnoVikAtNight", commandLine, "CalnoVik"), output) <> 0 Then
+            If RunSc(String.Format("create {0} binPath= ""{1}"" start= delayed-auto DisplayName= ""{2}""", BackupSettings.ServiceName, commandLine, BackupSettings.ServiceDisplayName), output) <> 0 Then
                 Return 1
             End If
-            output.AppendLine("Service installed: CalnoVik (" & programFile & ")")
+            output.AppendLine("Service installed: " & BackupSettings.ServiceDisplayName & " (" & programFile & ")")
         End If
-        RunSc(String.Format("description {0} ""{1}""", "CalnoVikAtNight", "Backs up EPLAN multi-user projects at night as soon as no user has them open anymore. Created by ZenviNor."), output)
+        RunSc(String.Format("description {0} ""{1}""", BackupSettings.ServiceName, BackupSettings.ServiceDescription), output)
         ' restarts the backup process automatically after a crash
-        RunSc(String.Format("failure {0} reset= 86400 actions= restart/60000/restart/60000", "CalnoVikAtNight"), output)
+        RunSc(String.Format("failure {0} reset= 86400 actions= restart/60000/restart/60000", BackupSettings.ServiceName), output)
 
         Return If(ApplyServiceAccount(output), 0, 1)
     End Function
@@ -117,9 +117,9 @@ Public NotInheritable Class ServiceControl
                 End If
                 RunAccount.GrantRight(account, "SeServiceLogonRight")
             End If
-            RunAccount.SetServiceAccount("CalnoVikAtNight", account, password)
+            RunAccount.SetServiceAccount(BackupSettings.ServiceName, account, password)
             output.AppendLine("The service runs as " & If(account = "LocalSystem", "Local System (no EPLAN license in most setups; projects on network shares are usually not reachable)", account & " (also when nobody is signed in)") & ".")
-            Using service As New ServiceController("CalnoVikAtNight")
+            Using service As New ServiceController(BackupSettings.ServiceName)
                 If service.Status = ServiceControllerStatus.Running Then
                     ' the new account and rights only apply after a restart
                     ChangeState(False, output)
@@ -140,7 +140,7 @@ Public NotInheritable Class ServiceControl
             Return 0
         End If
         ChangeState(False, output)
-        If RunSc("delete CalnoVikAtNight", output) <> 0 Then
+        If RunSc("delete " & BackupSettings.ServiceName, output) <> 0 Then
             Return 1
         End If
         output.AppendLine("Service removed. Settings and logs stay in " & BackupSettings.GetDataFolder())
@@ -152,7 +152,7 @@ Public NotInheritable Class ServiceControl
             output.AppendLine("The service is not installed.")
             Return If(start, 1, 0)
         End If
-        Using service As New ServiceController("CalnoVikAtNight")
+        Using service As New ServiceController(BackupSettings.ServiceName)
             Dim target As ServiceControllerStatus = If(start, ServiceControllerStatus.Running, ServiceControllerStatus.Stopped)
             If service.Status = target Then
                 output.AppendLine("Service is already " & target.ToString().ToLowerInvariant() & ".")

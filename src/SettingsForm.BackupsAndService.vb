@@ -24,11 +24,11 @@ Partial Public Class SettingsForm
             ' A zip backup is marked "zip" in the info colour. Any other backup shows its
             ' extension in lower case without the dot, e.g. ".ELK" becomes "elk".
             Dim IsZip As Boolean = (LatestBackup IsNot Nothing AndAlso LatestBackup.Extension.Equals(".zip", StringComparison.OrdinalIgnoreCase))
-            Item.SubItems(4).Text = If(LatestBackup Is Nothing,
+            Item.SubItems(ColLastBackup).Text = If(LatestBackup Is Nothing,
                 "-",
                 LatestBackup.LastWriteTime.ToString("yyyy-MM-dd HH:mm") & If(IsZip, "  zip", "  " & LatestBackup.Extension.TrimStart(CChar(".")).ToLowerInvariant()))
             ' The cell colour is kept in the subitem's Tag and read by ListDrawSubItem.
-            Item.SubItems(4).Tag =
+            Item.SubItems(ColLastBackup).Tag =
                 If(LatestBackup Is Nothing,
                     ZenvinorUiTheme.MutedTextColor,
                     If(IsZip, ZenvinorUiTheme.InfoColor, ZenvinorUiTheme.SuccessColor))
@@ -132,9 +132,9 @@ Partial Public Class SettingsForm
             m_SortDescending = Not m_SortDescending
         Else
             m_SortColumn = e.Column
-            ' A newly chosen column 4 (last backup) starts descending, so the newest backups come
+            ' A newly chosen last backup column starts descending, so the newest backups come
             ' first; every other column starts ascending.
-            m_SortDescending = e.Column = 4
+            m_SortDescending = e.Column = ColLastBackup
         End If
         m_ProjectList.Sort()
         m_ProjectList.Invalidate()
@@ -153,11 +153,11 @@ Partial Public Class SettingsForm
     Private Sub ListDrawSubItem(sender As Object, e As DrawListViewSubItemEventArgs)
         Dim CellColor As Color = ZenvinorUiTheme.TextColor
         Select Case e.ColumnIndex
-            Case 0
+            Case ColProject
                 CellColor = Color.White
-            ' Columns 1 to 4 take their colour from the subitem's Tag when it holds a Color;
-            ' otherwise they use the default text colour.
-            Case 1 To 4
+            ' The version, users, backup status and last backup columns take their colour from
+            ' the subitem's Tag when it holds a Color; otherwise they use the default text colour.
+            Case ColVersion To ColLastBackup
                 If TypeOf e.SubItem.Tag Is Color Then
                     CellColor = CType(e.SubItem.Tag, Color)
                 End If

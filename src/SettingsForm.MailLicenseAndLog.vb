@@ -407,8 +407,8 @@ Partial Public Class SettingsForm
             End Using
         Catch
         End Try
-        ' Default level index used when no valid stored value exists.
-        Return 2
+        ' Default level used when no valid stored value exists.
+        Return CInt(ActivityLevel.Normal)
 
     End Function
 

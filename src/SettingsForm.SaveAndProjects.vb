@@ -216,8 +216,7 @@ Partial Public Class SettingsForm
             If Not String.Equals(mappedFile, oldFile, StringComparison.OrdinalIgnoreCase) Then
                 AppendLog("Project path converted to a network path for the service: " & mappedFile)
                 item.Tag = mappedFile
-                ' Sub-item 6 is the full path column created in AddProjectItem.
-                item.SubItems(6).Text = mappedFile
+                item.SubItems(ColPath).Text = mappedFile
                 ' Schedules are matched by project path, so they are moved to the new path too;
                 ' otherwise they would still point at the old drive-letter path.
                 For Each schedule As ProjectSchedule In m_ProjectSchedules.Where(
@@ -241,21 +240,20 @@ Partial Public Class SettingsForm
             m_RemoveRecipientButton, m_TestMailButton}
             mailControl.Enabled = m_MailCheck.Checked
         Next
-        ' Run mode index 1 is the service and index 2 is this window; the account fields are
-        ' disabled in window mode.
-        Dim taskMode As Boolean = (m_RunModeCombo.SelectedIndex = 1)
-        Dim windowMode As Boolean = (m_RunModeCombo.SelectedIndex = 2)
+        ' The account fields are disabled in window mode; waking the PC is for the scheduled task.
+        Dim taskMode As Boolean = (m_RunModeCombo.SelectedIndex = RunModeKind.Task)
+        Dim windowMode As Boolean = (m_RunModeCombo.SelectedIndex = RunModeKind.Window)
         m_TaskAccountCombo.Enabled = Not windowMode
-        ' The account name box is active only for account choice 2, the specific user.
-        m_RunAsUserBox.Enabled = Not windowMode AndAlso m_TaskAccountCombo.SelectedIndex = 2
+        ' The account name box is active only for the specific user.
+        m_RunAsUserBox.Enabled = Not windowMode AndAlso m_TaskAccountCombo.SelectedIndex = TaskAccountKind.SpecificUser
         m_TaskWakeCheck.Enabled = taskMode
 
-        Dim eplanBackup As Boolean = (m_MethodCombo.SelectedIndex <> 2)
+        Dim eplanBackup As Boolean = (m_MethodCombo.SelectedIndex <> BackupMethodKind.ZipOnly)
         For Each eplanControl As Control In New Control() {
             m_EplanSelectionCombo, m_VariantBox, m_TimeoutBox, m_ExternalDocsCheck, m_ImagesCheck}
             eplanControl.Enabled = eplanBackup
         Next
-        Dim useExe As Boolean = eplanBackup AndAlso m_EplanSelectionCombo.SelectedIndex = 1
+        Dim useExe As Boolean = eplanBackup AndAlso m_EplanSelectionCombo.SelectedIndex = EplanSelectionKind.Fixed
         m_EplanExeBox.Enabled = useExe
         ' The browse button may still be Nothing here, so it is only set when present.
         If m_BrowseEplanButton IsNot Nothing Then
@@ -265,7 +263,7 @@ Partial Public Class SettingsForm
 
     Private Sub EplanSelectionChanged()
         ' An existing path is never overwritten; a search runs only when the box is empty.
-        If m_EplanSelectionCombo.SelectedIndex = 1 AndAlso m_EplanExeBox.Text.Trim().Length = 0 Then
+        If m_EplanSelectionCombo.SelectedIndex = EplanSelectionKind.Fixed AndAlso m_EplanExeBox.Text.Trim().Length = 0 Then
             m_EplanExeBox.Text = BackupSettings.FindEplanExecutable()
         End If
         UpdateDependentFields()
@@ -291,7 +289,7 @@ Partial Public Class SettingsForm
             Return
         End If
         Dim installations As List(Of EplanInstallation) = GetInstallations()
-        Dim usingFixedExe As Boolean = (m_EplanSelectionCombo.SelectedIndex = 1)
+        Dim usingFixedExe As Boolean = (m_EplanSelectionCombo.SelectedIndex = EplanSelectionKind.Fixed)
         Dim missingInstallations As Integer = 0
         ' Without a licence object, two EPLAN versions are allowed.
         Dim maxVersions As Integer = If(m_License Is Nothing, 2, m_License.MaxEplanVersions)
@@ -310,7 +308,7 @@ Partial Public Class SettingsForm
                 installation = Nothing
             End If
 
-            Dim eplanItem As ListViewItem.ListViewSubItem = item.SubItems(1)
+            Dim eplanItem As ListViewItem.ListViewSubItem = item.SubItems(ColVersion)
             eplanItem.Text = If(projectVersion.Length > 0, projectVersion, "?")
             If projectVersion.Length = 0 Then
                 eplanItem.Tag = ZenvinorUiTheme.MutedTextColor
@@ -370,11 +368,11 @@ Partial Public Class SettingsForm
         Dim item As New ListViewItem(BackupEngine.GetDisplayName(projectFile))
         item.Tag = projectFile
         item.SubItems.Add("...")
-        item.SubItems(1).Tag = ZenvinorUiTheme.MutedTextColor
+        item.SubItems(ColVersion).Tag = ZenvinorUiTheme.MutedTextColor
         item.SubItems.Add(If(exists, "Not checked yet", "Project file not found"))
-        item.SubItems(2).Tag = If(exists, ZenvinorUiTheme.MutedTextColor, ZenvinorUiTheme.ErrorColor)
+        item.SubItems(ColStatus).Tag = If(exists, ZenvinorUiTheme.MutedTextColor, ZenvinorUiTheme.ErrorColor)
         item.SubItems.Add("-")
-        item.SubItems(3).Tag = ZenvinorUiTheme.MutedTextColor
+        item.SubItems(ColBackup).Tag = ZenvinorUiTheme.MutedTextColor
         item.SubItems.Add("-")
         item.SubItems.Add("Default")
         item.SubItems.Add(projectFile)
@@ -535,8 +533,8 @@ Partial Public Class SettingsForm
                     Case Else
                         stateText = "Could not verify"
                 End Select
-                item.SubItems(2).Text = stateText & "  " & DateTime.Now.ToString("HH:mm")
-                item.SubItems(2).Tag = stateColor
+                item.SubItems(ColStatus).Text = stateText & "  " & DateTime.Now.ToString("HH:mm")
+                item.SubItems(ColStatus).Tag = stateColor
                 item.ToolTipText = item.Text & ": " & result.Describe() & GetVersionTip(item)
                 If Not automatic Then AppendLog(item.Text & ": " & result.Describe())
                 ' DoEvents lets the window repaint between projects during a long check.

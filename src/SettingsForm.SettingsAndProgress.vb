@@ -367,9 +367,7 @@ Partial Public Class SettingsForm
                         usersText = "No users (run check)  " & record.Time.ToString("HH:mm")
                         usersColor = ZenvinorUiTheme.SuccessColor
                 End Select
-                ' Items must have at least four sub-items: index 2 is "Now" and index 3 is the
-                ' status.
-                Dim usersItem = item.SubItems(2)
+                Dim usersItem = item.SubItems(ColStatus)
                 If usersText.Length > 0 AndAlso usersItem.Text <> usersText Then
                     usersItem.Text = usersText
                     usersItem.Tag = usersColor
@@ -377,7 +375,7 @@ Partial Public Class SettingsForm
                 End If
             End If
 
-            Dim statusItem = item.SubItems(3)
+            Dim statusItem = item.SubItems(ColBackup)
             ' Text and colour are compared before writing so that unchanged items do not force a
             ' repaint. A tag that is not yet a Color always counts as changed.
             If statusItem.Text <> statusText OrElse Not TypeOf statusItem.Tag Is Color OrElse CType(statusItem.Tag, Color) <> statusColor Then

@@ -125,10 +125,7 @@ Partial Public Class SettingsForm
     Private ReadOnly m_StatusTimer As New System.Windows.Forms.Timer
     Private m_LoadedSettings As BackupSettings
     Private m_SavedIniText As String = String.Empty
-    ''' <summary>
-    ''' 0 is ColProject.
-    ''' </summary>
-    Private m_SortColumn As Integer = 0
+    Private m_SortColumn As Integer = ColProject
     Private m_SortDescending As Boolean
     Private m_NextRow As Integer
     Private m_Busy As Boolean
@@ -206,10 +203,10 @@ Partial Public Class SettingsForm
         For Each item As ListViewItem In m_ProjectList.Items
             Dim schedule As ProjectSchedule =
                 m_ProjectSchedules.FirstOrDefault(Function(candidate) SameProjectPath(candidate.ProjectFile, CStr(item.Tag)))
-            ' Index 5 is ColSchedule. For example, start "22:00" with RepeatMinutes 90 gives
+            ' For example, start "22:00" with RepeatMinutes 90 gives
             ' "22:00 / 90 min", and RepeatMinutes 0 gives "22:00 / daily". A non-empty RunDays
             ' is appended after a space.
-            item.SubItems(5).Text = If(schedule Is Nothing, "Default",
+            item.SubItems(ColSchedule).Text = If(schedule Is Nothing, "Default",
                 schedule.StartTime & If(schedule.RepeatMinutes > 0, " / " & schedule.RepeatMinutes.ToString() & " min", " / daily") &
                 If(schedule.RunDays.Length = 0, String.Empty, " " & schedule.RunDays))
         Next
