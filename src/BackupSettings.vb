@@ -352,7 +352,7 @@ Public Class BackupSettings
         If ordered.Count = 7 Then Return String.Empty
         ' Three-letter names such as "Mon,Wed,Fri" parse back through the prefix match in
         ' GetRunDays.
-        Return String.Join(",", ordered.[Select](Function(day) day.ToString().Substring(0, 3)).ToArray())
+        Return String.Join(",", ordered.Select(Function(day) day.ToString().Substring(0, 3)))
     End Function
 
 #End Region
@@ -384,7 +384,7 @@ Public Class BackupSettings
         Try
             Return Directory.GetDirectories(folder, pattern, SearchOption.TopDirectoryOnly)
         Catch
-            Return New String(-1) {}
+            Return New String() {}
         End Try
     End Function
 

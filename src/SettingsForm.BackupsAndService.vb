@@ -11,10 +11,6 @@ Imports System.Threading
 Partial Public Class SettingsForm
     Inherits Form
 
-#Region "Projects"
-
-#End Region
-
 #Region "Project list"
 
     Private Sub RefreshLastBackups()
@@ -26,7 +22,7 @@ Partial Public Class SettingsForm
             Dim IsZip As Boolean = (LatestBackup IsNot Nothing AndAlso LatestBackup.Extension.Equals(".zip", StringComparison.OrdinalIgnoreCase))
             Item.SubItems(ColLastBackup).Text = If(LatestBackup Is Nothing,
                 "-",
-                LatestBackup.LastWriteTime.ToString("yyyy-MM-dd HH:mm") & If(IsZip, "  zip", "  " & LatestBackup.Extension.TrimStart(CChar(".")).ToLowerInvariant()))
+                LatestBackup.LastWriteTime.ToString("yyyy-MM-dd HH:mm") & If(IsZip, "  zip", "  " & LatestBackup.Extension.TrimStart("."c).ToLowerInvariant()))
             ' The cell colour is kept in the subitem's Tag and read by ListDrawSubItem.
             Item.SubItems(ColLastBackup).Tag =
                 If(LatestBackup Is Nothing,

@@ -1,12 +1,6 @@
 Partial Public Class SettingsForm
     Inherits Form
 
-#Region "Members"
-    ' The projects tab: the project list and its action buttons with tooltips
-    ' The activity tab: the log display with its level selector
-
-#End Region
-
 #Region "Project list"
 
     ''' <summary>The Projects tab: the project list with its action buttons on top and the
